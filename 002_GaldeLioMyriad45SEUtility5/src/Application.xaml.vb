@@ -680,7 +680,7 @@ Friend Class Application
         Dim endDateString As String = GetStringSection2(Environment.CommandLine, "/end", "=", False, " ", True)
         If String.IsNullOrWhiteSpace(endDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
-            ___BRDebug.ExitMethod(CType(2, DebugMode), "No endDate")
+            ___BRDebug.ExitMethod2(CType(2, DebugMode), "No endDate")
             Return CType(123, ExitCodesEnum)
         End If
         ___BRDebug.Append($"StartDateString={startDateString}, EndDateString={endDateString}", DebugMode.Normal, DebugIndent.None)
