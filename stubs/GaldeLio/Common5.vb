@@ -350,7 +350,8 @@ Namespace GaldeLio.Common5
     End Class
 
     ''' <summary>
-    ''' A plain window listing the profiles that exist (the folders of the local files).
+    ''' A plain window listing the profiles that exist (the folders of the local files that hold a
+    ''' SharedSettings.json).
     ''' </summary>
     Public NotInheritable Class SelectProfileWindow
 
@@ -359,7 +360,7 @@ Namespace GaldeLio.Common5
         ''' </summary>
         Public Shared Function Show(locations As ProfileDescription.LocationTypeFlags, title As String, parameters As SelectProfileParams) As String
             Dim root As String = Path.GetDirectoryName(GetLocalFilesDirectory("x"))
-            Dim names As String() = If(Directory.Exists(root) AndAlso locations.HasFlag(ProfileDescription.LocationTypeFlags.Local), Directory.GetDirectories(root).Select(Function(d) Path.GetFileName(d)).ToArray, {})
+            Dim names As String() = If(Directory.Exists(root) AndAlso locations.HasFlag(ProfileDescription.LocationTypeFlags.Local), Directory.GetDirectories(root).Where(Function(d) File.Exists(Path.Combine(d, "SharedSettings.json"))).Select(Function(d) Path.GetFileName(d)).ToArray, {})
             Dim list As New ListBox With {.ItemsSource = names, .SelectedItem = names.FirstOrDefault(Function(n) n = parameters.SelectedProfileName), .Height = 200, .Margin = New Thickness(8)}
             Dim ok As New Button With {.Content = "OK", .IsDefault = True, .Width = 75, .Margin = New Thickness(4)}
             Dim cancel As New Button With {.Content = "Cancel", .IsCancel = True, .Width = 75, .Margin = New Thickness(4)}

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.Directory5 library (the directory database of events and
-' permissions): a plain stand-in that keeps the events in a text file under the profile's local files.
+' permissions): a plain stand-in that keeps the events in a text file under the profile's data location.
 Imports System.IO
 Imports GaldeLio.Common5
 
@@ -44,13 +44,12 @@ Namespace GaldeLio.Directory5
     End Class
 
     ''' <summary>
-    ''' Events are appended to Events.txt in the folder Directory\DatabaseName of the profile's
-    ''' local files.
+    ''' Events are appended to the file DatabaseName-Events.txt in the profile's data location.
     ''' </summary>
     Public Class DirectoryDatabase
 
         Private ReadOnly _ProductInfo As ProductInfo
-        Private _ProfileName As String
+        Private _DataFolder As String
         Private _EventsFile As String
 
         Public Property SqlConnectionSettings As SqlConnectionSettings
@@ -61,13 +60,17 @@ Namespace GaldeLio.Directory5
         End Sub
 
         Public Sub LoadProfile(profileName As String, silent As Boolean)
-            _ProfileName = profileName
+            Dim settings As New MyriadDatabaseCore5.SharedSettings
+            settings.LoadProfile(profileName, False, If(silent, MyriadDatabaseCore5.SharedSettings.LoadProfileReportingLevelFlags.None, MyriadDatabaseCore5.SharedSettings.LoadProfileReportingLevelFlags.All))
+            _DataFolder = settings.FileLocations?.Data
         End Sub
 
+        ''' <summary>
+        ''' False when the profile's data location does not exist.
+        ''' </summary>
         Public Function OpenDefaultDatabaseAsync(silent As Boolean) As Task(Of Boolean)
-            Dim folder As String = Path.Combine(GetLocalFilesDirectory(_ProfileName), "Directory", DatabaseName)
-            Directory.CreateDirectory(folder)
-            _EventsFile = Path.Combine(folder, "Events.txt")
+            If Not Directory.Exists(_DataFolder) Then Return Task.FromResult(False)
+            _EventsFile = Path.Combine(_DataFolder, DatabaseName & "-Events.txt")
             Return Task.FromResult(True)
         End Function
 
