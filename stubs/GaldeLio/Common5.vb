@@ -84,8 +84,7 @@ Namespace GaldeLio.Common5
 
     Public Enum DebugMode
         Off = 0
-        Normal = 1
-        Verbose = 2
+        Normal = 2
     End Enum
 
     Public Enum DebugIndent
