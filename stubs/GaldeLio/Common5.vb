@@ -373,7 +373,12 @@ Namespace GaldeLio.Common5
             Dim window As New Window With {.Title = title, .Content = panel, .Width = 320, .SizeToContent = SizeToContent.Height, .WindowStartupLocation = WindowStartupLocation.CenterScreen}
             If parameters.Background IsNot Nothing Then window.Background = parameters.Background
             AddHandler ok.Click, Sub() window.DialogResult = list.SelectedItem IsNot Nothing
-            If window.ShowDialog() <> True Then Return ""
+            ' While the dialog is the only window, its closing must not end the program.
+            Dim mode As ShutdownMode = Application.Current.ShutdownMode
+            Application.Current.ShutdownMode = ShutdownMode.OnExplicitShutdown
+            Dim chosen As Boolean? = window.ShowDialog()
+            Application.Current.ShutdownMode = mode
+            If chosen <> True Then Return ""
             parameters.SelectedProfileName = CStr(list.SelectedItem)
             Return parameters.SelectedProfileName
         End Function
