@@ -70,6 +70,7 @@ Namespace GaldeLio.MyriadDatabaseCore5
                 Return LoadSettingsResultEnum.NotLoaded
             End Try
             MyriadLocalFileDirectory = MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName)
+            Directory.CreateDirectory(MyriadLocalFileDirectory)
             Return If(validate, ValidateSettings(reporting), ValidationResultFlags.Valid)
         End Function
 
