@@ -242,6 +242,8 @@ Public NotInheritable Class SmxDeviceEnumerator
             pDevice.GetId(ppstrId)
             Dim sentGuid As String = Marshal.PtrToStringUni(ppstrId)
             Dim friendlyName As String = Marshal.PtrToStringUni(propVariantValue.pointerValue)
+            ' The string is the caller's to free, as PropVariantClear would for VT_LPWSTR.
+            Marshal.FreeCoTaskMem(propVariantValue.pointerValue)
 
             ' Skipped for the default-device lookups, which pass no property set.
             If WaveDeviceIdsEnabled AndAlso pKsPropertySet IsNot Nothing Then
@@ -256,12 +258,13 @@ Public NotInheritable Class SmxDeviceEnumerator
                     Dim key_ds As New COM.PropertyKey(MediaFoundation.Guids.PKEY_AudioEndpoint_GUID, 4)
                     Dim val As SmxTypes.DSPROPERTY_DIRECTSOUNDDEVICE_DESCRIPTION_DATA = Nothing
                     ' propVariantValue is reused here; the friendly name has already been
-                    ' copied into a string above.
+                    ' copied into a string above and its memory freed.
                     propStore.GetValue(key_ds, propVariantValue)
 
                     ' The endpoint GUID property holds a GUID string, which becomes the
                     ' DeviceId the query is keyed on.
                     val.DeviceId = Guid.Parse(Marshal.PtrToStringAuto(propVariantValue.pointerValue))
+                    Marshal.FreeCoTaskMem(propVariantValue.pointerValue)
 
                     ppUnk = Marshal.AllocHGlobal(Marshal.SizeOf(val))
                     Marshal.StructureToPtr(val, ppUnk, True)
