@@ -142,8 +142,8 @@ Partial Public Class Application
         End If
 
         If SharedSettings IsNot Nothing Then
-            If SharedSettings.ValidateSettings(MyriadDatabaseCore5.SharedSettings.LoadProfileReportingLevelFlags.None) <> MyriadDatabaseCore5.SharedSettings.ValidationResultFlags.NotLoaded Then
-                Shutdown(ExitCodesEnum.SettingsFileNotLoaded)
+            If SharedSettings.ValidateSettings(MyriadDatabaseCore5.SharedSettings.LoadProfileReportingLevelFlags.None) = MyriadDatabaseCore5.SharedSettings.ValidationResultFlags.NotLoaded Then
+                e.ApplicationExitCode = ExitCodesEnum.SettingsFileNotLoaded
             End If
         End If
 

@@ -50,14 +50,14 @@ Public Class EnumerationExtension
         Private Set(value As Type)
             ' Setting the same type again skips validation.
             If _enumType <> value Then
-                ' A Nullable enum type is accepted. The check uses the underlying enum, but the
-                ' type is stored as given.
+                ' A Nullable enum type is accepted. Its underlying enum is checked and stored,
+                ' so the members can be listed.
                 Dim enumType As Type = Nullable.GetUnderlyingType(value)
 
                 If enumType Is Nothing Then enumType = value
                 If enumType.IsEnum = False Then Throw New ArgumentException("Type must be an Enum.")
 
-                _enumType = value
+                _enumType = enumType
             End If
         End Set
     End Property
