@@ -757,6 +757,11 @@ Friend Class Application
                         ' The v4 log is read for the local range converted to UTC. Sequence bases
                         ' and hour starts in the rest of this method are all UTC.
                         Dim logItems As LogItems = Myriad4Declarations.ReadLogItemsFromv4Database(connection4, startDate.ToUniversalTime, endDate.ToUniversalTime, _CMDLineSilent)
+                        ' Nothing means the v4 read failed and has been reported: the action fails.
+                        If logItems Is Nothing Then
+                            ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed")
+                            Return CType(100, ExitCodesEnum)
+                        End If
                         ' Items are flushed into an hour only when a type 98 item is reached. The
                         ' hour-start item appended after the last read item gives the final
                         ' gathered hour a boundary to be flushed on. It is added only when
@@ -773,8 +778,10 @@ Friend Class Application
                             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Progress.CurrentActionProgress = 100 * (index / (logItems.Count + 1))
                             Select Case logItem.ItemType
                                 Case CType(98, MyriadItemTypes)
-                                    hoursCount += 1
                                     If hourItems.Count > 0 Then
+                                        ' Counted as each gathered hour is flushed, so the
+                                        ' appended hour-start item adds no hour of its own.
+                                        hoursCount += 1
                                         Dim hourStartUtc As Date = hourItems(0).SequenceBaseDateTimeUtc
                                         ' The hour-in-week is taken from local time, so the
                                         ' schedule mask selects local wall-clock hours, not UTC
@@ -1036,7 +1043,7 @@ Friend Class Application
                                         _ProgressWindow.Progress.CurrentActionProgress = 100 * (hourIndex / hoursToDelete.Count)
                                         _ProgressWindow.Progress.CurrentActionCaption = "Remove Log: " & hourUtc.ToLocalTime.ToString("g")
                                     End If
-                                    If Not Await playoutLog.DeleteHourAsync(hourUtc, Nothing, CType(0, MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum), False) Then
+                                    If Not Await playoutLog.DeleteHourAsync(hourUtc, Nothing, CType(0, MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum), _CMDLineSilent) Then
                                         success = False
                                     End If
                                 Next
@@ -1266,7 +1273,7 @@ Friend Class Application
                 If _ProgressWindow Is Nothing = False Then _ProgressWindow.Progress.AddAction("Removing adverts:")
                 ' Removal is limited to the range that exists in the log. An empty log skips
                 ' removal and reports success.
-                Dim removeResult As MyriadLog.RemoveAdvertsResult = Await playoutLog.RemoveAdvertsAsync(New MyriadLog.RemoveAdvertsParams(startUtc, endUtc, True, Nothing), _ProgressWindow?.Progress.Actions.FirstOrDefault, _CMDLineSilent)
+                Dim removeResult As MyriadLog.RemoveAdvertsResult = Await playoutLog.RemoveAdvertsAsync(New MyriadLog.RemoveAdvertsParams(startUtc, endUtc, True, Nothing), _ProgressWindow?.Progress.Actions.LastOrDefault, _CMDLineSilent)
                 success = removeResult.Success
                 ' Child stations are processed only when the parent removal succeeded. Their own
                 ' results are ignored.
@@ -1281,7 +1288,7 @@ Friend Class Application
                         End If
                         Dim childLog As MyriadLog = DirectCast(_MyriadDatabase.GetSharedPlayoutLog(childStation.StationId, _CMDLineSilent), MyriadLog)
                         If childLog Is Nothing = False Then
-                            Await childLog.RemoveAdvertsAsync(New MyriadLog.RemoveAdvertsParams(startUtc, endUtc, True, Nothing), _ProgressWindow?.Progress.Actions.FirstOrDefault, _CMDLineSilent)
+                            Await childLog.RemoveAdvertsAsync(New MyriadLog.RemoveAdvertsParams(startUtc, endUtc, True, Nothing), _ProgressWindow?.Progress.Actions.LastOrDefault, _CMDLineSilent)
                         End If
                     Next
                 End If
