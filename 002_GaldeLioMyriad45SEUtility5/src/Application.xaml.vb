@@ -90,7 +90,7 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media file was specified to Export to, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No Media file specified")
-            Return CType(161, ExitCodesEnum)
+            Return ExitCodesEnum.NoFileName
         End If
 
         ' Val reads only the leading number, so "12abc" gives 12. Text with no leading number
@@ -100,13 +100,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to Export, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -116,10 +116,10 @@ Friend Class Application
             End With
             If .Media.ExportMediaFile(mediaId, fileName, exportParams, _CMDLineSilent) Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
@@ -134,13 +134,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to create the preview file for, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         If _ProgressWindow Is Nothing = False Then _ProgressWindow.Progress.AddAction("Creating preview file")
@@ -159,7 +159,7 @@ Friend Class Application
             ' success and nothing is written.
             If Environment.CommandLine.IndexOf("/force", StringComparison.InvariantCultureIgnoreCase) < 0 AndAlso .Media.CheckPreviewFileExistsAndIsUpToDate(mediaId, CType(8, MediaFilePartFlags), previewFormat) Then
                 ___BRDebug.ExitMethod("Already exists and is up to date")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             End If
 
             Dim previewParams As New PreviewAudioFileCreator.CreatePreviewFileParams
@@ -181,14 +181,14 @@ Friend Class Application
                 End If
                 If previewFile > "" Then
                     ___BRDebug.ExitMethod("Success")
-                    Return CType(0, ExitCodesEnum)
+                    Return ExitCodesEnum.Success
                 Else
                     ___BRDebug.ExitMethod("Failed")
-                    Return CType(100, ExitCodesEnum)
+                    Return ExitCodesEnum.ActionFailed
                 End If
             Catch ex As Exception
                 ___BRDebug.ReportError($"creating the preview file '{previewParams.DestFile}'", ex, _CMDLineSilent)
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End Try
         End With
     End Function
@@ -201,13 +201,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media file was specified to import, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media file specified")
-            Return CType(161, ExitCodesEnum)
+            Return ExitCodesEnum.NoFileName
         End If
         If Not ___BRGeneral.CheckFileExists(fileName) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The file '{fileName}' does not exist, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("file not found")
-            Return CType(162, ExitCodesEnum)
+            Return ExitCodesEnum.FileNotFound
         End If
 
         Dim mediaId As Integer = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
@@ -215,13 +215,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to import into, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -261,7 +261,7 @@ Friend Class Application
             If itemStatus Is Nothing = False Then
                 If Not Await .Media.DeleteItemAsync(mediaId, Nothing, _CMDLineSilent) Then
                     ___BRDebug.ExitMethod("Failed to delete existing item")
-                    Return CType(100, ExitCodesEnum)
+                    Return ExitCodesEnum.ActionFailed
                 End If
             End If
 
@@ -276,10 +276,10 @@ Friend Class Application
 
         If success Then
             ___BRDebug.ExitMethod("Success")
-            Return CType(0, ExitCodesEnum)
+            Return ExitCodesEnum.Success
         Else
             ___BRDebug.ExitMethod("Failed")
-            Return CType(100, ExitCodesEnum)
+            Return ExitCodesEnum.ActionFailed
         End If
     End Function
 
@@ -300,13 +300,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No transport file was specified to import, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No transport file specified")
-            Return CType(161, ExitCodesEnum)
+            Return ExitCodesEnum.NoFileName
         End If
         If Not ___BRGeneral.CheckFileExists(fileName) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The file '{fileName}' does not exist, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("file not found")
-            Return CType(162, ExitCodesEnum)
+            Return ExitCodesEnum.FileNotFound
         End If
 
         Dim mediaId As Integer = CInt(Val(GetStringSection2(Environment.CommandLine, "/mediaId", "=", False, " ", True)))
@@ -314,13 +314,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to import into, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -335,17 +335,17 @@ Friend Class Application
             If itemStatus Is Nothing = False Then
                 If Not Await .Media.DeleteItemAsync(mediaId, Nothing, _CMDLineSilent) Then
                     ___BRDebug.ExitMethod("Failed to delete existing item")
-                    Return CType(100, ExitCodesEnum)
+                    Return ExitCodesEnum.ActionFailed
                 End If
             End If
 
             Dim importResult As MyriadMedia.ImportMediaFileResult = Await .Media.ImportTransportFileAsync(mediaId, fileName, importParams, _CMDLineSilent)
             If importResult.Success Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
@@ -382,7 +382,7 @@ Friend Class Application
         ' its case on the command line does not matter.
         If MyriadDatabaseCore5.DbCoreShared.CheckValidationCode(GetStringSection2(Environment.CommandLine, "/validation", "=", False, " ", True).ToLower) = False Then
             MessageBox.Show("This Tool was not called correctly, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
-            Shutdown(2)
+            Shutdown(ExitCodesEnum.InvalidValidationCode)
             Exit Sub
         End If
 
@@ -423,7 +423,7 @@ Friend Class Application
                 Me.ActionMode = ActionModeEnum.DisplayDatabaseSettings
             Case Else
                 MessageBox.Show("This Tool was not called correctly (no action instruction), please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
-                Shutdown(121)
+                Shutdown(ExitCodesEnum.UnknownAction)
                 Exit Sub
         End Select
 
@@ -474,7 +474,7 @@ Friend Class Application
             End If
             MessageBox.Show($"The Shared Settings could not be loaded for the profile '{selectedProfileName}'", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("failed to SharedSettings.LoadProfile")
-            Shutdown(11)
+            Shutdown(ExitCodesEnum.SettingsNotLoaded)
             Exit Sub
         End If
 
@@ -493,13 +493,13 @@ Friend Class Application
             Try
                 If Not Await directoryDb.OpenDefaultDatabaseAsync(_CMDLineSilent) Then
                     ___BRDebug.ExitMethod("failed to open Directory Database")
-                    Shutdown(58)
+                    Shutdown(ExitCodesEnum.DirectoryDatabaseNotOpened)
                     Exit Sub
                 End If
             Catch ex As Exception
                 ___BRDebug.ReportError("Opening the Directory Database", ex, _CMDLineSilent)
                 ___BRDebug.ExitMethod("failed to open Directory Database")
-                Shutdown(58)
+                Shutdown(ExitCodesEnum.DirectoryDatabaseNotOpened)
                 Exit Sub
             End Try
         End With
@@ -518,7 +518,7 @@ Friend Class Application
             End If
             MessageBox.Show("The database was not specified, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No database specified")
-            Shutdown(52)
+            Shutdown(ExitCodesEnum.NoDatabaseSpecified)
             Exit Sub
         End If
 
@@ -532,7 +532,7 @@ Friend Class Application
                 End If
                 MessageBox.Show($"The database '{databaseName}' could not be found, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 ___BRDebug.ExitMethod("No v5 database specified")
-                Shutdown(59)
+                Shutdown(ExitCodesEnum.DatabaseNotOpened)
                 Exit Sub
             End If
 
@@ -540,7 +540,7 @@ Friend Class Application
                 _ProgressWindow.Progress.CurrentActionProgress = 50
                 _ProgressWindow.Progress.CurrentActionCaption = "Opening Database"
             End If
-            Dim result As ExitCodesEnum = CType(0, ExitCodesEnum)
+            Dim result As ExitCodesEnum = ExitCodesEnum.Success
             ___BRDebug.Append($"Opening v5 database '{databaseName}'", DebugMode.Normal, DebugIndent.None)
             ' Assigning the WithEvents field connects LogActionEvent, so events raised by the v5
             ' database from here on are forwarded to the directory database.
@@ -553,7 +553,7 @@ Friend Class Application
                     End If
                     MessageBox.Show($"The database '{databaseName}' could not be opened, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     ___BRDebug.ExitMethod("Failed to Open the Myriad v5 Database")
-                    Shutdown(59)
+                    Shutdown(ExitCodesEnum.DatabaseNotOpened)
                     Exit Sub
                 End If
 
@@ -598,9 +598,9 @@ Friend Class Application
                     Case ActionModeEnum.DisplayDatabaseSettings
                         Dim bRes = Await DbCoreShared.DisplayDatabaseSettingsAsync(My.Application.MyriadDatabase, False)
                         If bRes Then
-                            result = CType(0, ExitCodesEnum)
+                            result = ExitCodesEnum.Success
                         Else
-                            result = CType(101, ExitCodesEnum)
+                            result = ExitCodesEnum.DisplaySettingsFailed
                         End If
                 End Select
                 ' The v5 database is closed once the action has returned, whatever its result.
@@ -648,7 +648,7 @@ Friend Class Application
             End If
             MessageBox.Show("The Station ID was not specified, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No stationId")
-            Return CType(41, ExitCodesEnum)
+            Return ExitCodesEnum.NoStationId
         End If
         If Not _MyriadDatabase.Stations.ContainsKey(_StationId) Then
             If _ProgressWindow Is Nothing = False Then
@@ -657,7 +657,7 @@ Friend Class Application
             End If
             MessageBox.Show($"The Station ID specified ({_StationId}) is not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Invalid stationId")
-            Return CType(42, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidStationId
         End If
 
         ' Looking up the station attributes ID here, before any hour is added, happens once per
@@ -675,13 +675,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ' A missing or reversed date range returns an exit code without showing a message box.
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No startDate")
-            Return CType(122, ExitCodesEnum)
+            Return ExitCodesEnum.NoStartDate
         End If
         Dim endDateString As String = GetStringSection2(Environment.CommandLine, "/end", "=", False, " ", True)
         If String.IsNullOrWhiteSpace(endDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(CType(2, DebugMode), "No endDate")
-            Return CType(123, ExitCodesEnum)
+            Return ExitCodesEnum.NoEndDate
         End If
         ___BRDebug.Append($"StartDateString={startDateString}, EndDateString={endDateString}", DebugMode.Normal, DebugIndent.None)
 
@@ -699,7 +699,7 @@ Friend Class Application
         If startDate > endDate Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Start date after end date")
-            Return CType(124, ExitCodesEnum)
+            Return ExitCodesEnum.StartAfterEnd
         End If
 
         ' Sending and removing hours need a second, v4 database on the same SQL server as the v5
@@ -709,14 +709,14 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("The v4 database was not specified, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No v4 database specified")
-            Return CType(52, ExitCodesEnum)
+            Return ExitCodesEnum.NoDatabaseSpecified
         End If
         If _ProgressWindow Is Nothing = False Then _ProgressWindow.Progress.AddAction("Checking Database exists (v4)")
         If Not DatabaseFn.CheckDatabaseExists(_SharedSettings.FileLocations.SqlConnectionSettings.ConnectionString, databaseName4, _CMDLineSilent) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The database '{databaseName4}' could not be found, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No database specified")
-            Return CType(59, ExitCodesEnum)
+            Return ExitCodesEnum.DatabaseNotOpened
         End If
         If _ProgressWindow Is Nothing = False Then
             _ProgressWindow.Progress.CurrentActionProgress = 50
@@ -736,7 +736,7 @@ Friend Class Application
                 If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
                 ___BRDebug.ReportError($"opening the database '{databaseName4}'", ex, _CMDLineSilent)
                 ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed to Open the Myriad v4 Database")
-                Return CType(59, ExitCodesEnum)
+                Return ExitCodesEnum.DatabaseNotOpened
             End Try
             If _ProgressWindow Is Nothing = False Then
                 _ProgressWindow.Progress.CurrentActionProgress = 100
@@ -760,7 +760,7 @@ Friend Class Application
                         ' Nothing means the v4 read failed and has been reported: the action fails.
                         If logItems Is Nothing Then
                             ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed")
-                            Return CType(100, ExitCodesEnum)
+                            Return ExitCodesEnum.ActionFailed
                         End If
                         ' Items are flushed into an hour only when a type 98 item is reached. The
                         ' hour-start item appended after the last read item gives the final
@@ -1066,10 +1066,10 @@ Friend Class Application
 
         If success Then
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Success")
-            Return CType(0, ExitCodesEnum)
+            Return ExitCodesEnum.Success
         Else
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed")
-            Return CType(100, ExitCodesEnum)
+            Return ExitCodesEnum.ActionFailed
         End If
     End Function
 
@@ -1084,7 +1084,7 @@ Friend Class Application
             End If
             MessageBox.Show("The Station ID was not specified, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No stationId")
-            Return CType(41, ExitCodesEnum)
+            Return ExitCodesEnum.NoStationId
         End If
         If Not _MyriadDatabase.Stations.ContainsKey(_StationId) Then
             If _ProgressWindow Is Nothing = False Then
@@ -1093,7 +1093,7 @@ Friend Class Application
             End If
             MessageBox.Show($"The Station ID specified ({_StationId}) is not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Invalid stationId")
-            Return CType(42, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidStationId
         End If
 
         Dim station As StationInfo = _MyriadDatabase.Stations(_StationId)
@@ -1107,13 +1107,13 @@ Friend Class Application
         If String.IsNullOrWhiteSpace(startDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No startDate")
-            Return CType(122, ExitCodesEnum)
+            Return ExitCodesEnum.NoStartDate
         End If
         Dim endDateString As String = GetStringSection2(Environment.CommandLine, "/end", "=", False, " ", True)
         If String.IsNullOrWhiteSpace(endDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No endDate")
-            Return CType(123, ExitCodesEnum)
+            Return ExitCodesEnum.NoEndDate
         End If
         ___BRDebug.Append($"StartDateString={startDateString}, EndDateString={endDateString}", DebugMode.Normal, DebugIndent.None)
 
@@ -1126,7 +1126,7 @@ Friend Class Application
         If startDate > endDate Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Start date after end date")
-            Return CType(124, ExitCodesEnum)
+            Return ExitCodesEnum.StartAfterEnd
         End If
 
         Dim includeChildren As Boolean = False
@@ -1191,10 +1191,10 @@ Friend Class Application
 
         If success Then
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Success")
-            Return CType(0, ExitCodesEnum)
+            Return ExitCodesEnum.Success
         Else
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed")
-            Return CType(100, ExitCodesEnum)
+            Return ExitCodesEnum.ActionFailed
         End If
     End Function
 
@@ -1209,7 +1209,7 @@ Friend Class Application
             End If
             MessageBox.Show("The Station ID was not specified, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No stationId")
-            Return CType(41, ExitCodesEnum)
+            Return ExitCodesEnum.NoStationId
         End If
         If Not _MyriadDatabase.Stations.ContainsKey(_StationId) Then
             If _ProgressWindow Is Nothing = False Then
@@ -1218,7 +1218,7 @@ Friend Class Application
             End If
             MessageBox.Show($"The Station ID specified ({_StationId}) is not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Invalid stationId")
-            Return CType(42, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidStationId
         End If
 
         Dim station As StationInfo = _MyriadDatabase.Stations(_StationId)
@@ -1232,13 +1232,13 @@ Friend Class Application
         If String.IsNullOrWhiteSpace(startDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No startDate")
-            Return CType(122, ExitCodesEnum)
+            Return ExitCodesEnum.NoStartDate
         End If
         Dim endDateString As String = GetStringSection2(Environment.CommandLine, "/end", "=", False, " ", True)
         If String.IsNullOrWhiteSpace(endDateString) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "No endDate")
-            Return CType(123, ExitCodesEnum)
+            Return ExitCodesEnum.NoEndDate
         End If
         ___BRDebug.Append($"StartDateString={startDateString}, EndDateString={endDateString}", DebugMode.Normal, DebugIndent.None)
 
@@ -1251,7 +1251,7 @@ Friend Class Application
         If startDate > endDate Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Start date after end date")
-            Return CType(124, ExitCodesEnum)
+            Return ExitCodesEnum.StartAfterEnd
         End If
 
         Dim includeChildren As Boolean = False
@@ -1297,10 +1297,10 @@ Friend Class Application
 
         If success Then
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Success")
-            Return CType(0, ExitCodesEnum)
+            Return ExitCodesEnum.Success
         Else
             ___BRDebug.ExitMethod2(DebugMode.Normal, "Failed")
-            Return CType(100, ExitCodesEnum)
+            Return ExitCodesEnum.ActionFailed
         End If
     End Function
 
@@ -1311,7 +1311,7 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No transport file was specified to Export to, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No transport file specified")
-            Return CType(161, ExitCodesEnum)
+            Return ExitCodesEnum.NoFileName
         End If
         ' Several extra files may be given in one /extraFiles value, separated by "|".
         Dim extraFiles As String = GetStringSection2(Environment.CommandLine, "/extraFiles", "=", False, " ", True)
@@ -1321,13 +1321,13 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to Export into, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -1340,10 +1340,10 @@ Friend Class Application
             End With
             If Await .Media.ExportTransportFileAsync(mediaId, fileName, exportParams, _CMDLineSilent) Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
@@ -1355,23 +1355,23 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to delete, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Media ID ({mediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid media id specified " & mediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
             ' The delete reports to the progress window when one is shown.
             If Await .Media.DeleteItemAsync(mediaId, _ProgressWindow?.Progress, _CMDLineSilent) Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
@@ -1385,26 +1385,26 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to move, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No source media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(sourceMediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Source Media ID ({sourceMediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid source media id specified " & sourceMediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
         Dim destMediaId As Integer = CInt(Val(GetStringSection2(Environment.CommandLine, "/destMediaId", "=", False, " ", True)))
         If destMediaId = 0 Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to move to, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No dest media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(destMediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Destination Media ID ({destMediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid dest media id specified " & destMediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -1415,10 +1415,10 @@ Friend Class Application
             End If
             If Await .Media.MoveItemAsync(sourceMediaId, destMediaId, _ProgressWindow?.Progress, _CMDLineSilent) Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
@@ -1432,26 +1432,26 @@ Friend Class Application
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to Copy, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No source media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(sourceMediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Source Media ID ({sourceMediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid source media id specified " & sourceMediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
         Dim destMediaId As Integer = CInt(Val(GetStringSection2(Environment.CommandLine, "/destMediaId", "=", False, " ", True)))
         If destMediaId = 0 Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show("No Media ID was specified to Copy to, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("No dest media item specified")
-            Return CType(171, ExitCodesEnum)
+            Return ExitCodesEnum.NoMediaId
         End If
         If Not _MyriadDatabase.Media.IsMediaIdValid(destMediaId) Then
             If _ProgressWindow Is Nothing = False Then _ProgressWindow.Topmost = False
             MessageBox.Show($"The Destination Media ID ({destMediaId.ToString}) was not valid, please contact GaldeLio for more information", ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             ___BRDebug.ExitMethod("invalid dest media id specified " & destMediaId.ToString)
-            Return CType(172, ExitCodesEnum)
+            Return ExitCodesEnum.InvalidMediaId
         End If
 
         With _MyriadDatabase
@@ -1460,10 +1460,10 @@ Friend Class Application
             End If
             If Await .Media.CopyItemAsync(sourceMediaId, destMediaId, _ProgressWindow?.Progress, _CMDLineSilent) Then
                 ___BRDebug.ExitMethod("Success")
-                Return CType(0, ExitCodesEnum)
+                Return ExitCodesEnum.Success
             Else
                 ___BRDebug.ExitMethod("Failed")
-                Return CType(100, ExitCodesEnum)
+                Return ExitCodesEnum.ActionFailed
             End If
         End With
     End Function
