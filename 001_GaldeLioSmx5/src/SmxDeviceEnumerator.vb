@@ -240,7 +240,7 @@ Public NotInheritable Class SmxDeviceEnumerator
             propStore.GetValue(key, propVariantValue)
 
             pDevice.GetId(ppstrId)
-            Dim sentGuid As String = Marshal.PtrToStringUni(ppstrId)
+            Dim deviceId As String = Marshal.PtrToStringUni(ppstrId)
             Dim friendlyName As String = Marshal.PtrToStringUni(propVariantValue.pointerValue)
             ' The string is the caller's to free, as PropVariantClear would for VT_LPWSTR.
             Marshal.FreeCoTaskMem(propVariantValue.pointerValue)
@@ -293,7 +293,7 @@ Public NotInheritable Class SmxDeviceEnumerator
 
 
             ' ID and name are trimmed before they are stored.
-            ret = New SmxDeviceInfo(sentGuid.Trim, friendlyName.Trim, deviceType, numSmxOutputs, index, ID_DSP)
+            ret = New SmxDeviceInfo(deviceId.Trim, friendlyName.Trim, deviceType, numSmxOutputs, index, ID_DSP)
             ret.SetFormat(New SmxAudioFormat(audioFrequency, bitsPerSample, numChannels))
 
 

@@ -101,14 +101,14 @@ Public Class SmxDeviceInfo
 
     End Enum
 
-    Friend Sub New(deviceGuid As String,
+    Friend Sub New(deviceId As String,
                    deviceName As String,
                    deviceType As Smx.DeviceTypeEnum,
                    numSmxOutputs As UInteger,
                    index As Integer,
                    waveDeviceIndex As Short)
 
-        _ID = deviceGuid
+        _ID = deviceId
         _Name = deviceName
         _Type = deviceType
         _SmxOutputCount = numSmxOutputs
